@@ -27,6 +27,7 @@ Public Class MainWindow
         txtLoggedInUser.Text = LoggedInUser
         txtMachineName.Text = MachineName
         txtLoggedInHandler.Text = LoggedInHandler
+        _sHandler = LoggedInHandler
         Me.JobUniqueId = JobUniqueId
         GetCurrentCase()
     End Sub
