@@ -1818,6 +1818,7 @@ Partial Public Class DocFolderControl
 
 
 	Private Sub GenericEnterMenuOption(sender As Object, e As System.Windows.Input.MouseEventArgs)
+		HideFolderColours(sender, e)
 	End Sub
 
 	Private Sub HideFolderColours(sender As Object, e As System.Windows.Input.MouseEventArgs)

@@ -243,7 +243,7 @@ Partial Public Class ImageCaptionButton2
 
     Private Sub MyVisibleChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs)
 
-        RaiseEvent BtnVisiblityChanged(sender, e.NewValue)
+        RaiseEvent BtnVisiblityChanged(sender, If(CBool(e.NewValue), System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed))
 
     End Sub
 
