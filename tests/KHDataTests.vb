@@ -60,6 +60,9 @@ Public Class KHDataTests
     Public Sub SettingsComeFromConsoleAndSam()
         Using oSettings As New TestSettings()
             oSettings.WriteConsole(Sam)
+            ' A console.ini searched later (AppData\Evlavel) is passed over.
+            Directory.CreateDirectory(Path.Combine(oSettings.Root, "roaming", "Evlavel"))
+            File.WriteAllText(Path.Combine(oSettings.Root, "roaming", "Evlavel", "console.ini"), "[console]" & vbCrLf & "ExePath=" & oSettings.Root & vbCrLf)
             oSettings.AddProvider("SQLOLEDB")
             Using oData As New KHData()
                 Assert.Equal(0, oData.KHErrorCode())
@@ -132,6 +135,8 @@ Public Class KHDataTests
                 Assert.Equal("OTHER", oData.GetSAMValue("DATABASE", "Server"))
                 Assert.Equal("value", oData.GetSAMValue("new", "key"))
                 Assert.Equal("Evlavel", oData.GetSAMValue("database", "database"))
+                Assert.True(oData.SetSAMValue("new", "long", New String("x"c, 300)))
+                Assert.Equal(New String("x"c, 255), oData.GetSAMValue("new", "long"))
                 Assert.Equal(KHData.SetIniErrors.Success, oData.SetINIValue(KHData.INIFileLocations.ExePath, "other", "s", "k", "sam side"))
                 Assert.Equal(KHData.SetIniErrors.Success, oData.SetINIValue(KHData.INIFileLocations.ConsolePath, "other.ini", "s", "k", "console side"))
                 Assert.Equal("sam side", oData.GetINIValue(KHData.INIFileLocations.ExePath, "other.ini", "s", "k"))

@@ -6,12 +6,16 @@ Public Class LogonHandlerTests
 
     <Fact>
     Public Sub LogonToEvlavelRefusesWithoutDatabase()
-        Dim bHadEvlavel As Boolean = Registry.CurrentUser.OpenSubKey("Software\Evlavel") IsNot Nothing
+        ' The first key that LogonToEvlavel makes is the one to remove.
+        Dim sMade As String = "Software\Evlavel\LogonHandlerTests"
+        If Registry.CurrentUser.OpenSubKey("Software\Evlavel") Is Nothing Then sMade = "Software\Evlavel"
         Try
-            Assert.False(LogonHandler.LogonToEvlavel("LogonHandlerTests"))
-            Assert.Equal(0L, LogonHandler.nPrivileges)
+            Using New TestSettings()
+                Assert.False(LogonHandler.LogonToEvlavel("LogonHandlerTests"))
+                Assert.Equal(0L, LogonHandler.nPrivileges)
+            End Using
         Finally
-            Registry.CurrentUser.DeleteSubKeyTree(If(bHadEvlavel, "Software\Evlavel\LogonHandlerTests", "Software\Evlavel"), False)
+            Registry.CurrentUser.DeleteSubKeyTree(sMade, False)
         End Try
     End Sub
 

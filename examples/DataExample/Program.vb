@@ -8,7 +8,6 @@ Module Program
         Dim sApplicationName As String = If(args.Length > 0, args(0), "DataExample")
 
         Using oData As New GalvoNix.KHData()
-            Console.WriteLine("Settings error:         " & oData.KHErrorCode() & " " & oData.KHError())
             Console.WriteLine("Server:                 " & oData.EvlavelServer())
             Console.WriteLine("Database:               " & oData.GalvoNixbase())
             Console.WriteLine("Port:                   " & oData.EvlavelPort())
