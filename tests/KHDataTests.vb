@@ -15,7 +15,6 @@ Public Class TestSettings
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly SamFolder As String = Path.Combine(Root, "sam")
-    Public ConsoleIni As String
     Private ReadOnly moProviders As New List(Of String)
     Private ReadOnly msOldData As String = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
     Private ReadOnly msOldConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
@@ -32,9 +31,8 @@ Public Class TestSettings
     Public Sub WriteConsole(ByVal sSam As String)
         Dim sFolder As String = Path.Combine(Root, "local", "VirtualStore", "Windows")
         Directory.CreateDirectory(sFolder)
-        ConsoleIni = Path.Combine(sFolder, "console.ini")
-        File.WriteAllText(ConsoleIni, "[console]" & vbCrLf & "ExePath = " & SamFolder & vbCrLf & "CurrentLogon=JBL" & vbCrLf)
-        If sSam IsNot Nothing Then File.WriteAllText(Path.Combine(SamFolder, "sam.ini"), sSam)
+        File.WriteAllText(Path.Combine(sFolder, "console.ini"), "[console]" & vbCrLf & "ExePath = " & SamFolder & vbCrLf & "CurrentLogon=JBL" & vbCrLf)
+        File.WriteAllText(Path.Combine(SamFolder, "sam.ini"), sSam)
     End Sub
 
     Public Sub AddProvider(ByVal sName As String)
