@@ -44,7 +44,6 @@ Public Class PrinterMonitorComponent
     End Sub
 
     Private Sub WatchPrinter(ByVal sPrinterName As String)
-        Dim oLastJobIds As New List(Of Integer)
         Do
             ' Waiting before the first read lets the caller add its handler after AddPrinter.
             Thread.Sleep(1000)
@@ -56,8 +55,7 @@ Public Class PrinterMonitorComponent
                         oJobs(oJobInfo.JobIdentifier) = New PrintJob With {.PrinterName = sPrinterName, .JobId = oJobInfo.JobIdentifier, .Document = oJobInfo.Name, .UserName = oJobInfo.Submitter}
                     Next
                 End Using
-                If Not oJobs.Keys.SequenceEqual(oLastJobIds) Then
-                    oLastJobIds = oJobs.Keys.ToList()
+                If Not oJobs.Keys.SequenceEqual(moPrintJobs.Keys) Then
                     moPrintJobs.Clear()
                     For Each oJob As PrintJob In oJobs.Values
                         moPrintJobs.Add(oJob.JobId, oJob)
