@@ -71,7 +71,7 @@ Public Class KHDataTests
                 Assert.Equal("SQLOLEDB", oData.EvlavelProvider())
                 Assert.Null(oData.EvlavelConnection())
                 Assert.Equal(6, oData.KHErrorCode())
-                Assert.Equal("Connection failed: Provider=SQLOLEDB;Data Source=SQLHOST,1433;Initial Catalog=Evlavel;User Id=evlavel;Password=<password>;", oData.KHError())
+                Assert.Equal("Connection failed: Provider=SQLOLEDB;Data Source=SQLHOST,1433;Initial Catalog=Evlavel;User Id=evlavel;Password=*****;", oData.KHError())
             End Using
         End Using
     End Sub
@@ -91,6 +91,18 @@ Public Class KHDataTests
     End Sub
 
     <Fact>
+    Public Sub SqlLogonComesFromSamAndItsPasswordIsMasked()
+        Using oSettings As New TestSettings()
+            oSettings.WriteConsole("[database]" & vbCrLf & "server=SQLHOST" & vbCrLf & "database=Evlavel" & vbCrLf & "user=printer" & vbCrLf & "password=Secret1" & vbCrLf)
+            oSettings.AddProvider("SQLNCLI12")
+            Using oData As New KHData()
+                oData.EvlavelConnection()
+                Assert.Equal("Connection failed: Provider=SQLNCLI12;Server=SQLHOST;Database=Evlavel;Uid=printer;Pwd=*****;", oData.KHError())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ApplicationNameEndsTheConnectionStringAndIsReplaced()
         Using oSettings As New TestSettings()
             oSettings.WriteConsole(Sam)
@@ -98,10 +110,10 @@ Public Class KHDataTests
             Using oData As New KHData()
                 oData.ApplicationName("First")
                 oData.EvlavelConnection()
-                Assert.EndsWith(";Password=<password>;Application Name=First;", oData.KHError())
+                Assert.EndsWith(";Password=*****;Application Name=First;", oData.KHError())
                 oData.ApplicationName("Second")
                 oData.EvlavelConnection()
-                Assert.EndsWith(";Password=<password>;Application Name=Second;", oData.KHError())
+                Assert.EndsWith(";Password=*****;Application Name=Second;", oData.KHError())
             End Using
         End Using
     End Sub

@@ -15,6 +15,12 @@ Public Class KHData
     Private msEvlavelServer As String
     Private msGalvoNixbase As String
     Private msEvlavelPort As String
+    ''' <summary>
+    ''' The SQL Server logon used when WindowsLogon is not 1. The user and password keys of
+    ''' sam.ini's database section replace these built-in values in the constructor.
+    ''' </summary>
+    Private msEvlavelUser As String = "evlavel"
+    Private msEvlavelPassword As String = "<password>"
     Private msDocumentNamingMethod As String
     Private msConnectionString As String
     Private msProvider As String
@@ -793,6 +799,24 @@ Win82Temp_Checked:
                 msEvlavelPort = ""
                 '
             End Try
+            'Process SQL logon
+            '
+            SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read SQL Logon")
+            Try
+                '
+                Dim sValue As String = Space(256)
+                Dim nSize As Integer = 256
+                Dim nLen As Integer = GetPrivateProfileString("database", "user", msEvlavelUser, sValue, nSize, msEvlavelSAMIni)
+                msEvlavelUser = Left$(sValue, nLen)
+                sValue = Space(256)
+                nLen = GetPrivateProfileString("database", "password", msEvlavelPassword, sValue, nSize, msEvlavelSAMIni)
+                msEvlavelPassword = Left$(sValue, nLen)
+                '
+            Catch ex As Exception
+                '
+                'Keep the built-in logon
+                '
+            End Try
             'Process document naming method
             '
             SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Document Naming Method")
@@ -928,7 +952,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "Uid=evlavel;Pwd=<password>;"
+                msConnectionString &= "Uid=" & msEvlavelUser & ";Pwd=" & msEvlavelPassword & ";"
             End If
 
             'Set provider
@@ -961,7 +985,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "Uid=evlavel;Pwd=<password>;"
+                msConnectionString &= "Uid=" & msEvlavelUser & ";Pwd=" & msEvlavelPassword & ";"
             End If
 
             'Set provider
@@ -994,7 +1018,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "Uid=evlavel;Pwd=<password>;"
+                msConnectionString &= "Uid=" & msEvlavelUser & ";Pwd=" & msEvlavelPassword & ";"
             End If
 
             'Set provider
@@ -1029,7 +1053,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "Uid=evlavel;Pwd=<password>;"
+                msConnectionString &= "Uid=" & msEvlavelUser & ";Pwd=" & msEvlavelPassword & ";"
             End If
 
             'Set provider
@@ -1062,7 +1086,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "Uid=evlavel;Pwd=<password>;"
+                msConnectionString &= "Uid=" & msEvlavelUser & ";Pwd=" & msEvlavelPassword & ";"
             End If
 
             'Set provider
@@ -1095,7 +1119,7 @@ Win82Temp_Checked:
             If mbWindowsLogon Then
                 msConnectionString &= "Trusted_Connection=Yes;"
             Else
-                msConnectionString &= "User Id=evlavel;Password=<password>;"
+                msConnectionString &= "User Id=" & msEvlavelUser & ";Password=" & msEvlavelPassword & ";"
             End If
 
 
@@ -1152,8 +1176,8 @@ Win82Temp_Checked:
         Try
             ' The error is set before Open so that a failed open leaves this code and message in
             ' place. The caught exception is kept in moExceptionList. Read both before making any
-            ' other call, because the next success clears them.
-            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " & msConnectionString)
+            ' other call, because the next success clears them. The password is masked in the message.
+            SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " & System.Text.RegularExpressions.Regex.Replace(msConnectionString, "(Pwd|Password)=[^;]*", "$1=*****"))
             oNewConn = New OleDb.OleDbConnection
             oNewConn.ConnectionString = msConnectionString
             oNewConn.Open()
@@ -1398,7 +1422,7 @@ Win82Temp_Checked:
                         sValue = ""
                     Case "System.DateTime"
                         dValue = CDate(moRow(sItemName))
-                        sValue = dValue.ToString("yyyyMMddhhmmssfff")
+                        sValue = dValue.ToString("yyyyMMddHHmmssfff")
                     Case Else
                         sValue = moRow(sItemName).ToString()
                 End Select
@@ -2875,6 +2899,7 @@ Win82Temp_Checked:
                 ' logged and reach the caller unchanged.
                 cmd.ExecuteReader().Close()
                 logoIsChanged = cmd.Parameters("@IsLogoChanged").Value.ToString()
+                oTrans.Commit()
                 Return logoIsChanged
             Finally
                 If Not bKeepConnectionOpen Then
