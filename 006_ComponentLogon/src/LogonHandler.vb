@@ -103,6 +103,10 @@ Public Class LogonHandler
             Catch
             End Try
         End If
+        If oRegKey Is Nothing Then
+            DBCode.CloseDBConnection()
+            Return False
+        End If
 
         If Not oRegKeyForWindow Is Nothing Then
             sHandler = CStr(oRegKeyForWindow.GetValue("KHDesktopHandler", ""))
@@ -176,6 +180,7 @@ Public Class LogonHandler
         ' it is only recognised through the same HashString call.
         If sIsRegistered = HashString("No", sHandler, sCK) Then
             'This windows station is logged on, but is not registered to the database
+            nPrivileges = 0
             DBCode.CloseDBConnection()
             Return False
         End If
@@ -205,6 +210,7 @@ Public Class LogonHandler
         ' matches.
         If sIsRegistered <> HashString(sPasswordHash, CKName() & WindowsIdentity.GetCurrent().Name, sCK) Then
             'This windows station is logged on, but is not registered to the database
+            nPrivileges = 0
             DBCode.CloseDBConnection()
             Return False
         End If
@@ -282,8 +288,9 @@ Public Class LogonHandler
         StringBytes = utf.GetBytes(sPrefix & CK)
         ByteSource = utf.GetBytes(StringToHash)
 
-        Dim Hash As New HMACSHA512(StringBytes)
-        Return Convert.ToBase64String(Hash.ComputeHash(ByteSource))
+        Using Hash As New HMACSHA512(StringBytes)
+            Return Convert.ToBase64String(Hash.ComputeHash(ByteSource))
+        End Using
 
     End Function
 
