@@ -1147,11 +1147,12 @@ Partial Public Class DocFolderControl
 		oDS = Nothing
 
 		Try
-			' Host exceptions are swallowed. The dirty flag is not cleared and the tree is not
-			' reloaded here. New folders keep their temporary ids and IsNew until
+			' A host exception is shown in the error banner. The dirty flag is not cleared and the
+			' tree is not reloaded here. New folders keep their temporary ids and IsNew until
 			' ReloadTreeview runs.
 			RaiseEvent SaveDocFolderTree(oXML.OuterXml, oDS)
-		Catch
+		Catch ex As Exception
+			SetTimedError(ex.Message)
 		End Try
 
 		If Not oDS Is Nothing Then
@@ -1951,7 +1952,7 @@ Partial Public Class DocFolderControl
 
 		oFD = New System.Windows.Forms.OpenFileDialog
 		oFD.CheckPathExists = True
-		oFD.CheckFileExists = False
+		oFD.CheckFileExists = True
 		oFD.FileName = "*.png"
 		oFD.Filter = "PNG Image Files|*.png"
 
@@ -2039,7 +2040,8 @@ Partial Public Class DocFolderControl
 
 		Try
 			DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Move)
-		Catch
+		Catch ex As Exception
+			SetTimedError(ex.Message)
 		End Try
 
 		tvDrop.Tag = Nothing
@@ -2058,7 +2060,8 @@ Partial Public Class DocFolderControl
 
 		Try
 			DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Copy)
-		Catch
+		Catch ex As Exception
+			SetTimedError(ex.Message)
 		End Try
 
 		tvDrop.Tag = Nothing
@@ -2076,7 +2079,8 @@ Partial Public Class DocFolderControl
 
 		Try
 			DropDocuments(oDFDC.oDFOver, oDFDC.oDocs, DocFolderDropOption.Link)
-		Catch
+		Catch ex As Exception
+			SetTimedError(ex.Message)
 		End Try
 
 		tvDrop.Tag = Nothing

@@ -60,8 +60,9 @@ Public Class DocFolderItem
           ElseIf Not DocFolderControl.moFolderIcons.ContainsKey(value) Then
             msFolderIcon = "FolderIconYellow"
             mnFolderIcon = 1
+          Else
+            msFolderIcon = ""
           End If
-          msFolderIcon = ""
       End Select
       ' Clearing the cached bitmap makes FolderIcon reload it on the next read.
       moFolderIcon = Nothing

@@ -58,11 +58,14 @@ Friend Class ResCode
         Dim sValue As String
         Try
             sValue = res.GetString(sIdentifier)
+            ' A set without the identifier gives Nothing, which is sent to the en-IE fallback too.
+            If sValue Is Nothing Then Throw New MissingManifestResourceException(sIdentifier)
         Catch ex As Exception
             Try
                 res = New ResourceManager(sAppName & ".en-IE", System.Reflection.Assembly.GetExecutingAssembly)
                 Try
                     sValue = res.GetString(sIdentifier)
+                    If sValue Is Nothing Then Return ""
                 Catch ex1 As Exception
                     Return ""
                 End Try
