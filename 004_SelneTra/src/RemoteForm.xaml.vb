@@ -135,6 +135,9 @@ Public Class RemoteForm
         Dim myLogEntryLogs As New System.Diagnostics.EventLog()
 
         Try
+            ' Read afresh on each pass, so a job without a copies entry is not multiplied by the
+            ' count of an earlier job.
+            CopiesCount = 0
 
             myLogEntryLogs.Log = "Microsoft-Windows-PrintService/Operational"
 
@@ -175,6 +178,8 @@ Public Class RemoteForm
             End If
         Catch ex As Exception
             errorlog.WriteEntry(ex.ToString() & " IsRecordFound: " & isRecordFound.ToString(), EventLogEntryType.Error)
+        Finally
+            myLogEntryLogs.Dispose()
         End Try
 
 
@@ -200,13 +205,13 @@ Public Class RemoteForm
         'Writing details in the print log
         Dim intReturn As Integer
         Dim oCommand As OleDb.OleDbCommand
+        Dim oConnection As OleDb.OleDbConnection = Nothing
         Try
             ' Cleared first so the next job is polled again even if the insert fails.
             isRecordFound = False
 
 
             Dim oParameters As OleDb.OleDbParameter()
-            Dim oConnection As OleDb.OleDbConnection
             Dim connStr As String = ""
             ' A missing "test" connection string throws here, which is logged by the catch below.
             connStr = ConfigurationManager.ConnectionStrings("test").ConnectionString.ToString()
@@ -249,6 +254,7 @@ Public Class RemoteForm
             errorlog.WriteEntry("AddPrintJobDetails: Details saved Server, JOBID: " & JobId & " intReturn : " & intReturn.ToString(), EventLogEntryType.Information)
 
         Catch ex As Exception
+            If oConnection IsNot Nothing Then oConnection.Close()
             errorlog.WriteEntry(ex.ToString() & " IsRecordFound: " & isRecordFound.ToString(), EventLogEntryType.Error)
         End Try
 
