@@ -9,8 +9,6 @@ Imports System.Windows.Media.Effects
 Public Class HomePage
 
     Public lstPrinterList As New ListBox
-    Private Handler As String = String.Empty
-    Private Pages As String = String.Empty
     Dim connectionString As String = ConfigurationManager.ConnectionStrings("EvlavelPrintJobConn").ConnectionString
     ''' <summary>
     ''' A missing setting throws during construction, before the window loads.
@@ -78,13 +76,13 @@ Public Class HomePage
             txtEventCall.Text = (Integer.Parse(txtEventCall.Text) + 1).ToString
 
 
-            Dim Handler As String = String.Empty
-            Dim Pages As String = String.Empty
-            Dim DocumentName As String = String.Empty
-            Dim PrintTime As String = String.Empty
-            Dim ServerName As String = String.Empty
-            Dim PrinterName As String = String.Empty
-            Dim PaperSize As String = String.Empty
+            Dim JobId As String = String.Empty
+            Dim FileName As String = String.Empty
+            Dim DeviceName As String = String.Empty
+            Dim NoOfPages As String = String.Empty
+            Dim LoggedInUser As String = String.Empty
+            Dim MachineName As String = String.Empty
+            Dim Status As String = String.Empty
             Dim UserProfileCode As String
             Dim PrintJobPrimaryKey As String = String.Empty
             While dr.Read()
@@ -96,13 +94,13 @@ Public Class HomePage
                     ' ends the whole batch, but this key is already logged, so the job is not
                     ' retried.
                     PrintJobPrimaryKey = dr.GetValue(0).ToString
-                    Handler = dr.GetString(1)
-                    Pages = dr.GetString(2)
-                    DocumentName = dr.GetString(3)
-                    PrintTime = dr.GetString(4)
-                    ServerName = dr.GetString(5)
-                    PrinterName = dr.GetString(6)
-                    PaperSize = dr.GetString(7)
+                    JobId = dr.GetString(1)
+                    FileName = dr.GetString(2)
+                    DeviceName = dr.GetString(3)
+                    NoOfPages = dr.GetString(4)
+                    LoggedInUser = dr.GetString(5)
+                    MachineName = dr.GetString(6)
+                    Status = dr.GetString(7)
                     UserProfileCode = String.Empty
                     ' Argument 0 is the executable path. A missing or empty argument 1 falls back
                     ' to "ADM".
@@ -115,10 +113,10 @@ Public Class HomePage
                     Else
                         UserProfileCode = "ADM"
                     End If
-                    ' This is a substring match, so a printer name containing "PC010" also matches
+                    ' This is a substring match, so a machine name containing "PC010" also matches
                     ' machine "PC01".
-                    If PrinterName.Contains(System.Environment.MachineName) Then
-                        Dim newWindow = New MainWindow(Handler, Pages, DocumentName, PrintTime, ServerName, PrinterName, PaperSize, UserProfileCode, PrintJobPrimaryKey)
+                    If MachineName.Contains(System.Environment.MachineName) Then
+                        Dim newWindow = New MainWindow(JobId, FileName, DeviceName, NoOfPages, LoggedInUser, MachineName, Status, UserProfileCode, PrintJobPrimaryKey)
                         ' ShowDialog blocks, so jobs are handled one at a time in reader order.
                         newWindow.ShowDialog()
                     End If
