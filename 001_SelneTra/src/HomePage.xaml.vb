@@ -31,7 +31,7 @@ Public Class HomePage
             permission.Demand()
             Return True
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
             Return False
         End Try
@@ -108,7 +108,7 @@ Public Class HomePage
                         If (cmdAruguments(1) = "") Then
                             UserProfileCode = "ADM"
                         Else
-                            UserProfileCode = cmdAruguments(1).ToString()
+                            UserProfileCode = cmdAruguments(1)
                         End If
                     Else
                         UserProfileCode = "ADM"
@@ -123,7 +123,7 @@ Public Class HomePage
                 End If
             End While
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
@@ -138,7 +138,7 @@ Public Class HomePage
             RemoveHandler dep.OnChange, AddressOf dep_onchange
 
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
@@ -159,7 +159,7 @@ Public Class HomePage
             End If
 
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
@@ -169,7 +169,7 @@ Public Class HomePage
             ' Stop takes the same connection string that was passed to Start.
             SqlDependency.[Stop](connectionString)
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
@@ -179,7 +179,7 @@ Public Class HomePage
         Try
             lbPrintLog.Items.Clear()
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
@@ -207,7 +207,7 @@ Public Class HomePage
             btnRestart.Visibility = Windows.Visibility.Collapsed
         End If
         If ShowDBConfig Then
-            Dim dbInfo As String = connectionString.ToString()
+            Dim dbInfo As String = connectionString
             ' Everything from the first "Password" onward is dropped. For example,
             ' "Server=s;Password=x;Timeout=5" shows "Server=s;".
             Dim passwordIndex As Integer = dbInfo.IndexOf("Password", StringComparison.OrdinalIgnoreCase)
@@ -220,24 +220,23 @@ Public Class HomePage
         Try
             lbEventLog.Items.Clear()
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub
 
     Private Sub btnRestart_Click(sender As Object, e As RoutedEventArgs)
         Try
-            Dim connstring As String = ConfigurationManager.ConnectionStrings("EvlavelPrintJobConn").ConnectionString
             ' Stopping and starting resets the listener. The query that follows registers a fresh
             ' dependency.
-            SqlDependency.[Stop](connstring)
-            SqlDependency.Start(connstring)
+            SqlDependency.[Stop](connectionString)
+            SqlDependency.Start(connectionString)
             ChangePrinterSatus("Good")
             lblDebuggingStatus.Text = "Debugging Mode: " & IsEnableDebugging.ToString()
             ChangeVisibility()
             GetPrinterJob()
         Catch ex As Exception
-            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message.ToString())))
+            Me.Dispatcher.Invoke(New Action(Sub() lbEventLog.Items.Add(ex.Message)))
             Me.Dispatcher.Invoke(New Action(Sub() ChangePrinterSatus("Failed")))
         End Try
     End Sub

@@ -100,7 +100,7 @@ Public Class MainWindow
             oKhData.ExecuteNonQuery("ky_UpdateMatterDetailsForPrintJob", oParam)
         Catch ex As Exception
             ' The caller closes the window even after this, so a failed save is not retried.
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -134,7 +134,7 @@ Public Class MainWindow
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -153,12 +153,9 @@ Public Class MainWindow
     Public Function GetLocalIPAddress() As String
         Dim strHostName As String = System.Net.Dns.GetHostName()
         Dim iphe As System.Net.IPHostEntry = System.Net.Dns.GetHostByName(strHostName)
-        Dim IpAddress As String
 
         ' Takes only the first resolved address; an empty list would throw here.
-        IpAddress = iphe.AddressList(0).ToString
-
-        Return IpAddress
+        Return iphe.AddressList(0).ToString
 
     End Function
 

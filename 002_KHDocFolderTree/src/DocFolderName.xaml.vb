@@ -50,7 +50,7 @@ Public Class FolderNameDialog
   Private Sub tbFolderName_TextChanged(sender As Object, e As TextChangedEventArgs) Handles tbFolderName.TextChanged
     ' Stores the trimmed text, e.g. "  Tax " becomes "Tax". A whitespace-only entry disables OK.
     ' The name follows every edit even when the dialog is cancelled, so check Cancelled first.
-    msFolderName = tbFolderName.Text.ToString.Trim
+    msFolderName = tbFolderName.Text.Trim
     If String.IsNullOrEmpty(msFolderName) = True Then
       btnOk.IsEnabled = False
     Else

@@ -121,7 +121,7 @@ Partial Public Class ImageCaptionButton2
     Property Caption() As String
         Get
             Try
-                Return lblCaption.Text.ToString
+                Return lblCaption.Text
             Catch
                 Return ""
             End Try

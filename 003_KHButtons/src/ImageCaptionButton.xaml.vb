@@ -120,7 +120,7 @@ Partial Public Class ImageCaptionButton
     Public Property Caption() As String
         Get
             Try
-                Caption = lblCaption.Text.ToString
+                Caption = lblCaption.Text
             Catch
                 Caption = ""
             End Try

@@ -152,12 +152,12 @@ Public Class RemoteForm
                     If myEntry.ReplacementStrings(0) = JobId Then
 
                         isRecordFound = True
-                        fileName = Convert.ToString(myEntry.ReplacementStrings(1)) 'Filename
-                        loggedinUser = Convert.ToString(myEntry.ReplacementStrings(2)) 'UserName
-                        Machinename = Convert.ToString(myEntry.ReplacementStrings(3)) 'Hostname
-                        deviceName = Convert.ToString(myEntry.ReplacementStrings(4))  'Printername
-                        NoOfPages = Convert.ToString(myEntry.ReplacementStrings(7))   'Printed pages
-                        SystemIP = Convert.ToString(myEntry.ReplacementStrings(5))   'Systemid
+                        fileName = myEntry.ReplacementStrings(1) 'Filename
+                        loggedinUser = myEntry.ReplacementStrings(2) 'UserName
+                        Machinename = myEntry.ReplacementStrings(3) 'Hostname
+                        deviceName = myEntry.ReplacementStrings(4)  'Printername
+                        NoOfPages = myEntry.ReplacementStrings(7)   'Printed pages
+                        SystemIP = myEntry.ReplacementStrings(5)   'Systemid
 
                     End If
                 End If
@@ -166,7 +166,7 @@ Public Class RemoteForm
                     If myEntry.ReplacementStrings(0) = JobId Then
                         ' Convert.ToInt32 throws on non-numeric text, which is caught below and
                         ' leaves the page count unmultiplied.
-                        CopiesCount = Convert.ToInt32(Convert.ToString(myEntry.ReplacementStrings(7))) 'Printed copies
+                        CopiesCount = Convert.ToInt32(myEntry.ReplacementStrings(7)) 'Printed copies
                     End If
                 End If
             Next
@@ -214,7 +214,7 @@ Public Class RemoteForm
             Dim oParameters As OleDb.OleDbParameter()
             Dim connStr As String = ""
             ' A missing "test" connection string throws here, which is logged by the catch below.
-            connStr = ConfigurationManager.ConnectionStrings("test").ConnectionString.ToString()
+            connStr = ConfigurationManager.ConnectionStrings("test").ConnectionString
 
             oConnection = New OleDb.OleDbConnection(connStr)
             oConnection.Open()

@@ -3023,7 +3023,7 @@ Win82Temp_Checked:
             End If
             '
             'Create the file name
-            sFile = sFolder & "LOGHandler" & CurrentHandlerCode.ToString() & ".txt"
+            sFile = sFolder & "LOGHandler" & CurrentHandlerCode & ".txt"
             '
             'Try to save exception in the file
             Try
@@ -3045,7 +3045,7 @@ Win82Temp_Checked:
                     writer.WriteLine()
                     writer.WriteLine("This is the current Error Message : ")
                     writer.WriteLine("--------------------------------------------")
-                    writer.Write(objEx.Message.ToString())
+                    writer.Write(objEx.Message)
                     writer.WriteLine()
                     writer.WriteLine()
                     writer.WriteLine("This is the current Source Error Log : ")
